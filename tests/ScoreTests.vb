@@ -9,3 +9,33 @@ Public Class ScoreTests
         Next
     End Sub
 End Class
+
+Public Class NewScoreTests
+    <Fact>
+    Public Sub NewScoreLaysOutAreasWithLabelsMarkersAndKey()
+        NewScore(2, Key:=9)
+        Assert.Equal(8, Score.AreaCount)
+        Assert.Equal(8, colChordLabel.Count)
+        Assert.Equal(8, collblPos.Count)
+        For Area As Integer = 1 To 8
+            Assert.Equal(Area, CInt(CType(collblPos(Area), Label).Tag))
+            Assert.Same(fMain, CType(colChordLabel(Area), Control).Parent)
+            Assert.Equal(2S, Score.Tonality(Area))
+            Assert.False(Score.IsMinor(Area))
+        Next
+        Dim n As Integer = PutNote(1, 4, 47)
+        Assert.Equal(74S, cNote.PitchNumber(n))
+        PutChord(2, 14, 21, 41, 46)
+        Console.WriteLine(ArrayAreaChord(2, 0))
+    End Sub
+
+    <Fact>
+    Public Sub NewScoreRefusesZeroBars()
+        NewScore(2)
+        Dim fNew As dlgNew = NewScore(0)
+        Assert.True(fNew.Visible)
+        Assert.NotEqual("", fNew.lblError.Text)
+        Assert.Equal(8, Score.AreaCount)
+        fNew.Close()
+    End Sub
+End Class

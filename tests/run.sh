@@ -1,6 +1,6 @@
 #!/usr/bin/env bash
 # Builds the program and the tests, then runs the tests under Mono in a virtual X display.
-set -eu
+set -euo pipefail
 cd "$(dirname "$0")"
 dotnet build -nologo -v q DeskTopHarmony.Tests.vbproj
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
