@@ -4,7 +4,9 @@
 Public Module Note
     ''' <summary>The note made by Load that MouseUp has not committed yet, 0 for none.</summary>
     Private NewNoteIndex As Integer
-    Private ReadOnly SignText() As String = {"bb", "b", "n", "#", "x"}
+    ''' <summary>The note last drawn as the current note (frmMain zeroes CurNoteIndex while it
+    ''' builds a new note).</summary>
+    Private DrawnCurrent As Integer
 
     ''' <summary>Makes a note at the point (type "W": a white, hollow head) in the fixed voice, else
     ''' in the first free voice of that staff; sets mClickIndex. Returns 0 where none can go.</summary>
@@ -44,9 +46,10 @@ Public Module Note
 
     ''' <summary>Makes note i the current note, drawn in nColorCurrent and shown by fIndicator.</summary>
     Public Sub SetCurrentNote(ByVal i As Integer)
-        Dim LastIndex As Integer = CurNoteIndex
+        Dim LastIndex As Integer = DrawnCurrent
         CurNoteIndex = i
-        If LastIndex > 0 AndAlso LastIndex <> i AndAlso cNote.Enabled(LastIndex) Then
+        DrawnCurrent = i
+        If LastIndex > 0 AndAlso LastIndex <> i AndAlso LastIndex <= colNotes.Count AndAlso cNote.Enabled(LastIndex) Then
             ChangeNotesColor(LastIndex, Brushes.Black, fMain.picScore)
             fMain.AreaChordColor(cNote.Area(LastIndex), ArrayAreaChord(cNote.Area(LastIndex), 2))
         End If
