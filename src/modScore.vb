@@ -151,12 +151,12 @@ Public Module modScore
         Dim Sign() As String = {"bb", "b", "", "#", "x"}
         Dim German As String = English(s)
         If Alter > 0 Then
-            German &= Strings.StrDup(Alter, "is")
+            German &= If(Alter = 1, "is", "isis")
         ElseIf Alter < 0 Then
             If s = 6 Then
                 German = If(Alter = -1, "B", "Heses")
             Else
-                German &= Strings.StrDup(-Alter, "es").Substring(If(s = 2 Or s = 5, 1, 0))
+                German &= If(Alter = -1, "es", "eses").Substring(If(s = 2 Or s = 5, 1, 0))
             End If
         End If
         If s = 6 And Alter >= 0 Then German = "H" & German.Substring(1)

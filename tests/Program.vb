@@ -41,8 +41,8 @@ Public Module Program
 
     ''' <summary>A key pressed on the score, as Windows Forms hands it on: IsInputKey, then KeyDown.</summary>
     Public Sub Press(ByVal KeyData As Keys)
-        Dim IsInput As Boolean = CBool(Invoke(fMain, "IsInputKey", KeyData))
-        If Not IsInput Or (KeyData And Keys.KeyCode) <> Keys.Space Then Invoke(fMain, "OnKeyDown", New KeyEventArgs(KeyData))
+        Invoke(fMain, "IsInputKey", KeyData)
+        Invoke(fMain, "OnKeyDown", New KeyEventArgs(KeyData))
         Invoke(fMain, "OnKeyUp", New KeyEventArgs(KeyData))
         Pump(30)
     End Sub
@@ -61,6 +61,17 @@ Public Module Program
         Next
         fBase.FinishKeyPress(True)
         Pump(450)
+    End Sub
+
+    ''' <summary>The pointer on the score at a staff position of an area: moved there, then
+    ''' pressed and released with Button unless Button is None.</summary>
+    Public Sub Mouse(ByVal Area As Integer, ByVal Position As Integer, Optional ByVal Button As MouseButtons = MouseButtons.Left)
+        Dim e As New MouseEventArgs(Button, 1, CInt(NotesAreaX(Area)), CInt(NotesAreaY(Area, Position)), 0)
+        Invoke(fMain.picScore, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, e.X, e.Y, 0))
+        If Button = MouseButtons.None Then Exit Sub
+        Invoke(fMain.picScore, "OnMouseDown", e)
+        Invoke(fMain.picScore, "OnMouseUp", e)
+        Pump(30)
     End Sub
 
     Public Function Invoke(ByVal Target As Object, ByVal Name As String, ByVal ParamArray Args() As Object) As Object
