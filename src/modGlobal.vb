@@ -107,7 +107,7 @@ Public Module modGlobal
 
     ''' <summary>Marks the score edited, or not, in the main window's title.</summary>
     Public Sub SetEdit(ByVal IsEdit As Boolean)
-        fBase.Text = fMessage.StringDisplay(20) & If(IsEdit, " *", "")
+        fBase.Text = Application.ProductName & If(IsEdit, " *", "")
     End Sub
 
     ''' <summary>Fills BoxTonality with the keys the key box offers around the key, closest first:

@@ -23,10 +23,9 @@ Public Class NewScoreTests
             Assert.Equal(2S, Score.Tonality(Area))
             Assert.False(Score.IsMinor(Area))
         Next
-        Dim n As Integer = PutNote(1, 4, 47)
-        Assert.Equal(74S, cNote.PitchNumber(n))
-        PutChord(2, 14, 21, 41, 46)
-        Console.WriteLine(ArrayAreaChord(2, 0))
+        Assert.False(fBase.Text.EndsWith("*"))
+        Assert.Equal(74S, cNote.PitchNumber(PutNote(1, 4, 47)))
+        Assert.True(fBase.Text.EndsWith("*"))
     End Sub
 
     <Fact>
