@@ -4,6 +4,7 @@
 ''' </summary>
 Public Class frmPanel
     Inherits Form
+    Implements IMessageFilter
     Private IsDone As Boolean
 
     Public Sub New()
@@ -35,6 +36,16 @@ Public Class frmPanel
         Close()
     End Sub
 
+    Private Sub frmPanel_Shown(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Shown
+        Application.AddMessageFilter(Me)
+        Activate()
+    End Sub
+
+    Private Sub frmPanel_FormClosed(ByVal sender As Object, ByVal e As FormClosedEventArgs) Handles Me.FormClosed
+        Application.RemoveMessageFilter(Me)
+    End Sub
+
+    ''' <summary>Closes the panel on losing focus; the closing click is then ignored (IsfPanel).</summary>
     Private Sub frmPanel_Deactivate(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Deactivate
         If Not IsDone Then
             IsfPanel = True
@@ -42,4 +53,15 @@ Public Class frmPanel
             Close()
         End If
     End Sub
+
+    ''' <summary>A mouse button pressed outside the panel closes it before that press is handled,
+    ''' whichever order the platform reports the press and the loss of focus in.</summary>
+    Private Function PreFilterMessage(ByRef m As Message) As Boolean Implements IMessageFilter.PreFilterMessage
+        Const WM_LBUTTONDOWN As Integer = &H201, WM_RBUTTONDOWN As Integer = &H204
+        Dim Target As Control = Control.FromHandle(m.HWnd)
+        If (m.Msg = WM_LBUTTONDOWN Or m.Msg = WM_RBUTTONDOWN) AndAlso (Target Is Nothing OrElse Target.FindForm() IsNot Me) Then
+            frmPanel_Deactivate(Me, EventArgs.Empty)
+        End If
+        Return False
+    End Function
 End Class
