@@ -291,7 +291,7 @@ Public Module modScore
         ReDim ArrayLabelPos(Score.AreaCount, 1)
         fMain.AutoScrollPosition = New Point(0, 0)
         Dim BarWidth As Integer = Math.Max(1, AreasPerBar()) * AreaWidth
-        Dim Width As Integer = Math.Max(fMain.ClientSize.Width, LeftMargin + BarWidth + 10)
+        Dim Width As Integer = Math.Max(fMain.ClientSize.Width - SystemInformation.VerticalScrollBarWidth, LeftMargin + BarWidth + 10)
         AreasPerSystem = Math.Max(1, (Width - LeftMargin - 10) \ BarWidth) * Math.Max(1, AreasPerBar())
         Dim Systems As Integer = If(Score.AreaCount = 0, 0, (Score.AreaCount - 1) \ AreasPerSystem + 1)
         cpb.SetBounds(0, 0, Width, Math.Max(fMain.ClientSize.Height, Systems * SystemHeight + 10))
