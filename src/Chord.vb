@@ -1,7 +1,8 @@
 ''' <summary>
 ''' A chord of the catalogue, and (as cChord) the catalogue itself. Index 1..29 in a major key,
-''' 1001..1029 in a minor key: root-position triads on degrees I-VII (1-7), their first (8-14) and
-''' second (15-21) inversions, V7 with its three inversions (22-25) and II7 with its three (26-29).
+''' 1001..1029 in a minor key: root-position triads I, II, III, V, IV, VI, VII (1-7; V is 4),
+''' their first (8-14) and second (15-21) inversions, V7 with its three inversions (22-25) and II7
+''' with its three (26-29).
 ''' Item(k) is the pitch class, relative to the tonic, of interval k above the root (-1 where the
 ''' chord has none); Item(0) is the bass.
 ''' </summary>
@@ -31,7 +32,7 @@ Public Class Chord
         Dim Scale() As Short = If(Index > 1000, MinorScale, MajorScale)
         cc.Index = Index
         If n <= 21 Then
-            cc.Group = (n - 1) Mod 7 + 1
+            cc.Group = {1, 2, 3, 5, 4, 6, 7}((n - 1) Mod 7)
             cc.Invert = (n - 1) \ 7
         Else
             cc.Group = If(n <= 25, 5, 2)

@@ -174,7 +174,7 @@ Public Module modScore
     ''' <summary>The voice of the area that a note of Voice at Position would cross, 0 for none.</summary>
     Public Function BadPosition(ByVal Position As Short, ByVal Area As Integer, ByVal Voice As Short) As Short
         Dim Diatonic As Integer = PositionDiatonic(Position)
-        For Each i As Integer In colAreaNotesIndex(Area)
+        For Each i As Integer In AreaNotes(Area)
             Dim Other As Short = cNote.Voice(i)
             If cNote.PitchNumber(i) > 0 And Other <> Voice Then
                 Dim OtherDiatonic As Integer = PositionDiatonic(cNote.Position(i))
@@ -193,9 +193,20 @@ Public Module modScore
         Return 0
     End Function
 
+    ''' <summary>The area's note indices, read by position: a For Each on the VB Collection would
+    ''' register its enumerator in it, which is not safe while BackgroundWorker1 reads it too.</summary>
+    Public Function AreaNotes(ByVal Area As Integer) As Integer()
+        Dim Notes As Collection = colAreaNotesIndex(Area)
+        Dim Indices(Notes.Count - 1) As Integer
+        For k As Integer = 1 To Notes.Count
+            Indices(k - 1) = Notes(k)
+        Next
+        Return Indices
+    End Function
+
     ''' <summary>The note (or rest) of the voice in the area, 0 for none.</summary>
     Public Function VoiceNote(ByVal Area As Integer, ByVal Voice As Short) As Integer
-        For Each i As Integer In colAreaNotesIndex(Area)
+        For Each i As Integer In AreaNotes(Area)
             If cNote.Voice(i) = Voice Then Return i
         Next
         Return 0
@@ -215,7 +226,7 @@ Public Module modScore
     ''' rests ("RestCount").</summary>
     Public Function CurrentArea(ByVal Area As Integer, ByVal Count As String) As Short
         Dim n As Short
-        For Each i As Integer In colAreaNotesIndex(Area)
+        For Each i As Integer In AreaNotes(Area)
             Select Case Count
                 Case "NoteCount"
                     n += 1
@@ -237,7 +248,7 @@ Public Module modScore
     Public Function CurrentArea(ByVal Area As Integer, ByVal ChordIndex As Integer, ByVal Interval As Integer) As Boolean
         Dim cc As Chord = cChord.GetChord(ChordIndex)
         Dim ScoreTone As Short = Score.Tonality(Area) * 7 - (-Score.IsMinor(Area)) * 3
-        For Each i As Integer In colAreaNotesIndex(Area)
+        For Each i As Integer In AreaNotes(Area)
             If cNote.PitchNumber(i) > 0 AndAlso (cNote.PitchNumber(i) + 60 - ScoreTone) Mod 12 = cc(Interval) Then Return True
         Next
         Return False
