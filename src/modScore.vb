@@ -286,9 +286,11 @@ Public Module modScore
             col.Clear()
         Next
         If IsNew Then
+            fMessage.Clear_Correct(True)
             colNotes.Clear()
             colSharpFlat.Clear()
             colCorrect.Clear()
+            fMessage.ReMake_Message()
             CurNoteIndex = 0
             CurInsertArea = 0
             mClickIndex = 0
