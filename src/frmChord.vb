@@ -6,7 +6,6 @@ Public Class frmChord
     Public lblName As New Label With {.Font = New Font(FontFamily.GenericSansSerif, 14, FontStyle.Bold)}
     ''' <summary>The note names of the root, third, fifth and seventh.</summary>
     Public lblTone(3) As Label
-    Private Shared ReadOnly NaturalPitch() As Short = {0, 2, 4, 5, 7, 9, 11}
 
     Public Sub New()
         FormBorderStyle = FormBorderStyle.None

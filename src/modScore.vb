@@ -9,7 +9,7 @@ Public Module modScore
     Public Const SystemHeight As Integer = 292
     ''' <summary>Y of MaxPosition below a system's top.</summary>
     Public Const StaffPad As Integer = 10
-    Private ReadOnly NaturalPitch() As Short = {0, 2, 4, 5, 7, 9, 11}
+    Public ReadOnly NaturalPitch() As Short = {0, 2, 4, 5, 7, 9, 11}
     Private ReadOnly SharpOrder() As Short = {3, 0, 4, 1, 5, 2, 6}
     Private ReadOnly FlatOrder() As Short = {6, 2, 5, 1, 4, 0, 3}
     ''' <summary>Areas in one system, set by Score_Initialize from the surface's width.</summary>
