@@ -42,8 +42,8 @@ Partial Public Class Correct
         If PreArea > 0 Then CheckMotion(PreArea, Area)
         For Voice1 As Short = 1 To 3
             For Voice2 As Short = Voice1 + 1 To 4
-                Dim Low As Short = Pitch(Area, Voice1)
-                Dim High As Short = Pitch(Area, Voice2)
+                Dim Low As Short = GetNotePitch(Area, Voice1, False)
+                Dim High As Short = GetNotePitch(Area, Voice2, False)
                 If Low > 0 And High > 0 Then
                     If Low > High Then Add(Area, Area, Voice1, Voice2, 703)
                     If Voice1 >= 2 And Voice2 = Voice1 + 1 And High - Low > 12 Then Add(Area, Area, Voice1, Voice2, 704)
@@ -59,8 +59,8 @@ Partial Public Class Correct
     Private Sub CheckMotion(ByVal Area1 As Integer, ByVal Area2 As Integer)
         For Voice1 As Short = 1 To 3
             For Voice2 As Short = Voice1 + 1 To 4
-                Dim Low1 As Short = Pitch(Area1, Voice1), Low2 As Short = Pitch(Area2, Voice1)
-                Dim High1 As Short = Pitch(Area1, Voice2), High2 As Short = Pitch(Area2, Voice2)
+                Dim Low1 As Short = GetNotePitch(Area1, Voice1, False), Low2 As Short = GetNotePitch(Area2, Voice1, False)
+                Dim High1 As Short = GetNotePitch(Area1, Voice2, False), High2 As Short = GetNotePitch(Area2, Voice2, False)
                 If Low1 > 0 And Low2 > 0 And High1 > 0 And High2 > 0 AndAlso Low1 <> Low2 AndAlso
                     Math.Sign(Low2 - Low1) = Math.Sign(High2 - High1) Then
                     Dim Interval1 As Integer = Math.Abs(High1 - Low1)
@@ -71,12 +71,6 @@ Partial Public Class Correct
             Next
         Next
     End Sub
-
-    ''' <summary>The pitch of the voice's note in the area; 0 for a rest or no note.</summary>
-    Private Shared Function Pitch(ByVal Area As Integer, ByVal Voice As Short) As Short
-        Dim i As Integer = VoiceNote(Area, Voice)
-        Return If(i > 0, cNote.PitchNumber(i), 0)
-    End Function
 
     Private Shared Sub Add(ByVal Area1 As Integer, ByVal Area2 As Integer, ByVal Voice1 As Short, ByVal Voice2 As Short, ByVal MessageNumber As Integer)
         colCorrect.Add(New Correct With {.Index = colCorrect.Count + 1, .Area1 = Area1, .Area2 = Area2,

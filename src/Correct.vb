@@ -109,15 +109,10 @@ Partial Public Class Correct
 
     ''' <summary>The pitch of the voice's note in the area, 0 for none or a rest; with IsBack such a
     ''' voice takes its pitch from the nearest earlier area that has one.</summary>
-    ''' <remarks>The checks run on BackgroundWorker1, so the notes are read by position: For Each
-    ''' on a VB Collection registers its enumerator in the collection, unsafe across threads.</remarks>
     Public Function GetNotePitch(ByVal Area As Integer, ByVal Voice As Short, ByVal IsBack As Boolean) As Short
         For a As Integer = Area To 1 Step -1
-            Dim Notes As Collection = colAreaNotesIndex(a)
-            For k As Integer = 1 To Notes.Count
-                Dim i As Integer = Notes(k)
-                If cNote.Voice(i) = Voice And cNote.PitchNumber(i) > 0 Then Return cNote.PitchNumber(i)
-            Next
+            Dim i As Integer = VoiceNote(a, Voice)
+            If i > 0 AndAlso cNote.PitchNumber(i) > 0 Then Return cNote.PitchNumber(i)
             If Not IsBack Then Exit For
         Next
         Return 0
