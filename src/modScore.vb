@@ -346,7 +346,7 @@ Public Module modScore
             AddHandler cpbKey.DropDownClosed, AddressOf fMain.KeyBox_DropDownClosed
             Dim clbKey As New Label With {.Visible = False, .Font = New Font(LabelFont, FontStyle.Bold), .ForeColor = Color.DarkBlue}
             clbKey.SetBounds(Left + 1, Top + 12, AreaWidth - 2, 16)
-            Dim cblPos As New Label With {.Tag = Area, .BackColor = Color.Ivory, .BorderStyle = BorderStyle.FixedSingle,
+            Dim cblPos As New ScoreLabel With {.Tag = Area, .BackColor = Color.Ivory, .BorderStyle = BorderStyle.FixedSingle,
                 .Font = LabelFont, .TextAlign = ContentAlignment.MiddleCenter, .ImageAlign = ContentAlignment.MiddleCenter}
             cblPos.SetBounds(CInt(NotesAreaX(Area)) - 4, Top + 50, 8, If((Area + Score.Resolution - 1) Mod Score.Resolution > 0, 6, 8))
             ArrayLabelPos(Area, 0) = cblPos.Left
