@@ -7,6 +7,9 @@ Public Module Note
     ''' <summary>The note last drawn as the current note (frmMain zeroes CurNoteIndex while it
     ''' builds a new note).</summary>
     Private DrawnCurrent As Integer
+    ''' <summary>The Y the note mClickIndex is dragged to, drawn in place of its stored location
+    ''' until MouseUp; 0 for no drag.</summary>
+    Private DragY As Single
 
     ''' <summary>Makes a note at the point (type "W": a white, hollow head) in the fixed voice, else
     ''' in the first free voice of that staff; sets mClickIndex. Returns 0 where none can go.</summary>
@@ -70,14 +73,15 @@ Public Module Note
     ''' <summary>Draws the dragged note at Y.</summary>
     Public Sub MouseMove(ByVal X As Single, ByVal Y As Single, ByVal cpb As PictureBox)
         If mClickIndex = 0 Then Exit Sub
-        cNote.LocationY(mClickIndex) = Y
-        fMain.Area_ReDraw(cNote.Area(mClickIndex))
+        DragY = Y
+        ReDrawArea(cNote.Area(mClickIndex))
     End Sub
 
     ''' <summary>Commits the dragged note at the point: position and pitch; plays it, marks the score
     ''' edited and checks the area. A refused position puts a moved note back and drops a new one.</summary>
     Public Sub MouseUp(ByVal X As Single, ByVal Y As Single, ByVal cpb As PictureBox)
         Dim i As Integer = mClickIndex
+        DragY = 0
         If i = 0 Then Exit Sub
         Dim Area As Integer = cNote.Area(i)
         Dim Position As Short = GetPosition(Y)
@@ -98,7 +102,18 @@ Public Module Note
         End If
         NewNoteIndex = 0
         mClickIndex = 0
+        ReDrawArea(Area)
+    End Sub
+
+    ''' <summary>Draws a changed area again, with the current note shown by fIndicator as it now is.
+    ''' frmMain.Area_ReDraw paints the insertion area instead of another area in its bar, so
+    ''' insertion is set aside while it draws any other area.</summary>
+    Public Sub ReDrawArea(ByVal Area As Integer)
+        Dim InsertArea As Integer = CurInsertArea
+        If InsertArea <> Area Then CurInsertArea = 0
         fMain.Area_ReDraw(Area)
+        CurInsertArea = InsertArea
+        If CurNoteIndex > 0 AndAlso cNote.Area(CurNoteIndex) = Area Then fIndicator.Display(CurNoteIndex)
     End Sub
 
     ''' <summary>Takes a note off the score; its index stays valid.</summary>
@@ -114,7 +129,7 @@ Public Module Note
     Public Sub Move(ByVal i As Integer, ByVal X As Single, ByVal Y As Single, ByVal Brush As Brush)
         cNote.LocationX(i) = X
         cNote.LocationY(i) = Y
-        fMain.Area_ReDraw(cNote.Area(i))
+        ReDrawArea(cNote.Area(i))
         ChangeNotesColor(i, Brush, fMain.picScore)
     End Sub
 
@@ -152,12 +167,12 @@ Public Module Note
         cNote.LocationY(i) = PositionY(Position, cNote.Steps(i))
         cNote.PitchNumber(i) = GetPitchNumber(Position, False, cNote.Area(i))
         Relink(cNote.Area(i))
-        fMain.Area_ReDraw(cNote.Area(i))
+        ReDrawArea(cNote.Area(i))
     End Sub
 
     Public Sub Rest_Move(ByVal i As Integer, ByVal dY As Single)
         cNote.LocationY(i) += dY
-        fMain.Area_ReDraw(cNote.Area(i))
+        ReDrawArea(cNote.Area(i))
     End Sub
 
     ''' <summary>Makes a rest of the voice in the area, dY below its resting place.</summary>
@@ -171,7 +186,7 @@ Public Module Note
         cNote.LocationY(i) = GetScoreY(5 - Voice, cNote.Steps(i)) + dY
         cNote.Position(i) = GetPosition(cNote.LocationY(i))
         colAreaNotesIndex(Area).Add(i)
-        fMain.Area_ReDraw(Area)
+        ReDrawArea(Area)
         Return i
     End Function
 
@@ -190,7 +205,7 @@ Public Module Note
         cNote.LocationY(i) = GetScoreY(5 - cNote.Voice(i), cNote.Steps(i))
         cNote.Position(i) = GetPosition(cNote.LocationY(i))
         Relink(cNote.Area(i))
-        fMain.Area_ReDraw(cNote.Area(i))
+        ReDrawArea(cNote.Area(i))
         SetEdit(True)
         fMain.Correct(i)
     End Sub
@@ -239,7 +254,7 @@ Public Module Note
     Private Sub DrawNote(ByVal i As Integer, ByVal Brush As Brush)
         If Not cNote.Enabled(i) Or Not cNote.Visible(i) Then Exit Sub
         Dim X As Single = cNote.LocationX(i)
-        Dim Y As Single = cNote.LocationY(i)
+        Dim Y As Single = If(i = mClickIndex AndAlso DragY <> 0, DragY, cNote.LocationY(i))
         Dim Voice As Short = cNote.Voice(i)
         Dim Pen As New Pen(CType(Brush, SolidBrush).Color, 2)
         If cNote.PitchNumber(i) = 0 Then

@@ -41,7 +41,7 @@ Public Class SharpFlat
         Note.Relink(Area)
         Dim First As Integer = (Note.GetBar(Area) - 1) * AreasPerBar() + 1
         For a As Integer = First To Math.Min(First + AreasPerBar() - 1, Score.AreaCount)
-            fMain.Area_ReDraw(a)
+            Note.ReDrawArea(a)
         Next
         fControl.OneNotePlay(cNote.PitchNumber(i), 500)
         SetEdit(True)

@@ -9,7 +9,7 @@ Public Module Tie
         TieCount += 1
         cNote.TieIndex(Note1) = TieCount
         cNote.TieIndex(Note2) = TieCount
-        fMain.Area_ReDraw(Math.Max(cNote.Area(Note1), cNote.Area(Note2)))
+        Note.ReDrawArea(Math.Max(cNote.Area(Note1), cNote.Area(Note2)))
         SetEdit(True)
     End Sub
 
@@ -22,7 +22,7 @@ Public Module Tie
             End If
         Next
         For Each Area As Integer In Areas
-            fMain.Area_ReDraw(Area)
+            Note.ReDrawArea(Area)
         Next
         SetEdit(True)
     End Sub

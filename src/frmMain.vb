@@ -916,7 +916,7 @@ End Sub
                     ' The band limits are tested before each step. An odd voice may rise to 5 px
                     ' above cniY and sink to 20 px below it; an even voice may rise 20 px and sink
                     ' 5 px.
-                    Dim cniUp As Single = (cniIndex Mod 2 * 15 + 5)
+                    Dim cniUp As Single = ((cniIndex Mod 2) * 15 + 5)
                     Dim cniDown As Single = ((cniIndex Mod 2) - 1) * 15 - 5
                     ' IsUp True (-1) gives MoveUD -4 and raises Position by 1. False gives +4 and
                     ' lowers it by 1.

@@ -53,6 +53,7 @@ Public Class NoteTests
         Press(Keys.Up)
         Assert.Equal(15S, cNote.Position(CurNoteIndex))
         Assert.Equal(50S, cNote.PitchNumber(CurNoteIndex))
+        Assert.Equal("D  Bass  bar 1", fIndicator.lblNote.Text)
         Press(Keys.PageUp)
         Assert.Equal(VoiceNote(1, 2), CurNoteIndex)
         Assert.Equal("C  Tenor  bar 1", fIndicator.lblNote.Text)
@@ -97,6 +98,18 @@ Public Class NoteTests
             Press(Keys.Up)
         Next
         Assert.Equal(Y - 24, cNote.LocationY(n))
+        For k As Integer = 1 To 12
+            Press(Keys.Down)
+        Next
+        Assert.Equal(Y + 8, cNote.LocationY(n))
+        Dim Bass As Integer = PutNote(1, 1, 14)
+        fBase.FinishKeyPress(True)
+        Press(Keys.Back Or Keys.Shift)
+        Y = cNote.LocationY(Bass)
+        For k As Integer = 1 To 8
+            Press(Keys.Down)
+        Next
+        Assert.Equal(Y + 24, cNote.LocationY(Bass))
     End Sub
 
     <Fact>
@@ -132,9 +145,11 @@ Public Class NoteTests
         Invoke(fMain.picScore, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, Down.X, CInt(NotesAreaY(1, 48)), 0))
         Assert.Equal(76S, cNote.PitchNumber(n))
         Invoke(fMain.picScore, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, Down.X, CInt(NotesAreaY(1, 48)), 0))
+        Invoke(fMain.picScore, "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 0, Down.X, CInt(NotesAreaY(1, 44)), 0))
         Invoke(fMain.picScore, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, CInt(NotesAreaX(2)), CInt(NotesAreaY(2, 40)), 0))
         Assert.Equal(48S, cNote.Position(n))
         Assert.Equal(1, cNote.Area(n))
+        Assert.Equal(76S, cNote.PitchNumber(n))
         Mouse(1, 48, MouseButtons.Right)
         Dim Panel As Form = Application.OpenForms.OfType(Of frmPanel)().Single()
         CType(Panel.Controls(0), Button).PerformClick()
