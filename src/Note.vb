@@ -259,6 +259,7 @@ Public Module Note
         Dim Pen As New Pen(CType(Brush, SolidBrush).Color, 2)
         If cNote.PitchNumber(i) = 0 Then
             flagGraphics.FillRectangle(Brush, X - 5, Y - 2, 10, 4)
+            Pen.Dispose()
             Exit Sub
         End If
         Dim Position As Short = GetPosition(Y)
@@ -281,9 +282,12 @@ Public Module Note
         End If
         flagGraphics.FillEllipse(Brushes.White, X - 5, Y - 4, 10, 8)
         flagGraphics.DrawEllipse(Pen, X - 5, Y - 4, 10, 8)
+        Pen.Dispose()
         If cNote.LinkItem(i) > 0 Then
             Dim Sign As SharpFlat = colSharpFlat(cNote.LinkItem(i))
-            flagGraphics.DrawString(Sign.Name, New Font(FontFamily.GenericSansSerif, 8, FontStyle.Bold), Brush, X - 9 - 6 * Sign.Name.Length, Y - 7)
+            Dim SignFont As New Font(FontFamily.GenericSansSerif, 8, FontStyle.Bold)
+            flagGraphics.DrawString(Sign.Name, SignFont, Brush, X - 9 - 6 * Sign.Name.Length, Y - 7)
+            SignFont.Dispose()
         End If
     End Sub
 

@@ -17,6 +17,10 @@ Public Class frmMain
     ''' Area whose check is pending. Correct, the background worker and TimerCorrect all share it.
     ''' </summary>
     Private CorrectArea As Integer
+    ''' <summary>
+    ''' Areas queued by Correct while the worker is busy, checked in turn once it is done.
+    ''' </summary>
+    Private PendingCorrectArea As New Queue(Of Integer)
     Private IsShift As Boolean
     Private IsCtrl As Boolean
     Private IsAlt As Boolean
@@ -222,7 +226,7 @@ Private Sub SelectChord(ByVal Area As Integer, ByVal BoxIndex As Integer)
                                 IsHalfCadence = True
                             End If
                         End If
-                        frmBase.PrgBar.Increment(i)
+                        frmBase.PrgBar.Value = i
                     Next
                     frmBase.PrgBar.Visible = False
                 End If
@@ -262,16 +266,18 @@ End Sub
 
     ''' <summary>
     ''' Queues a chord check for the area of the note. The timer is stopped so any pending full
-    ''' correction waits for this check. If the worker is busy, no new run is started.
+    ''' correction waits for this check. If the worker is busy, the area waits in PendingCorrectArea.
     ''' </summary>
     Public Sub Correct(ByVal Index As Integer)
         TimerCorrect.Enabled = False
         frmBase.Message("", Color.Black, False)
         ' Only notes with a voice above 0 trigger a check.
         If cNote.Voice(Index) > 0 Then
-            CorrectArea = cNote.Area(Index)
             If Not BackgroundWorker1.IsBusy Then
+                CorrectArea = cNote.Area(Index)
                 BackgroundWorker1.RunWorkerAsync()
+            Else
+                PendingCorrectArea.Enqueue(cNote.Area(Index))
             End If
         End If
     End Sub
@@ -1414,6 +1420,7 @@ End Sub
         Dim myPen = New Pen(BorderColor, Width)
         flagGraphics.FillRectangle(BackColor, Rect1)
         flagGraphics.DrawRectangle(myPen, Rect2)
+        myPen.Dispose()
     End Sub
 ''' <summary>
 ''' Clears the area and, for voices 1-4, draws that voice's range band onto flagGraphics. The bass
@@ -1505,6 +1512,7 @@ Private Sub VoiceAreaPaint(ByVal Voice As Short, ByVal Area As Integer)
                 End Select
             End With
         End If
+        Font2.Dispose()
         Note.Area_ReDraw(Area)
     End Sub
     ''' <summary>
@@ -1641,7 +1649,7 @@ Private Sub VoiceAreaPaint(ByVal Voice As Short, ByVal Area As Integer)
                                             If CreatorsID(Score.Copyright) Then
                                                 Note.SetCurrentNote(cniPoint)
                                             Else
-                                                cSharpFlat.HalfInterval(cSharpFlat.HalfNote(cniPoint, 0, CurArea), cniPoint, 0)
+                                                cSharpFlat.HalfInterval(cSharpFlat.HalfNote(cniPoint, 0, cNote.Area(cniPoint)), cniPoint, 0)
                                             End If
                                         End If
                                     Else
@@ -1933,7 +1941,7 @@ Private Sub VoiceAreaPaint(ByVal Voice As Short, ByVal Area As Integer)
     End Sub
     ''' <summary>
     ''' Restores the marker to its stored position and its 8 px size. The play-start area keeps its
-    ''' colour, and other areas have their status recomputed.
+    ''' colour, and other areas have their status recomputed and shown.
     ''' </summary>
     Public Sub LeavelblPos(ByVal PosLabel As Label)
         Dim Height As Integer = 20
@@ -1952,6 +1960,7 @@ Private Sub VoiceAreaPaint(ByVal Voice As Short, ByVal Area As Integer)
                     .BackColor = clrPlayStart
                 Else
                     CheckNotePitch(cblArea)
+                    AreaChordColor(cblArea, ArrayAreaChord(cblArea, 2))
                 End If
             End If
         End With
@@ -2064,7 +2073,7 @@ End Function
                     ItmHalfCadence2.Text = .StringDisplay(70)
                     ItmHalfCadence2.Tag = "Lock"
                     With BreakContextMenuStrip
-                        .Items.Clear()
+                        If cblOpening = 0 Then .Items.Clear()
                         .Items.Add(ItmHalfCadence2)
                     End With
                     AddHandler ItmHalfCadence2.Click, AddressOf BreakToolStripMenuItem_Click
@@ -2160,6 +2169,11 @@ End Function
                     End If
                 Next
             End If
+        End If
+        If PendingCorrectArea.Count > 0 Then
+            TimerCorrect.Enabled = False
+            CorrectArea = PendingCorrectArea.Dequeue()
+            BackgroundWorker1.RunWorkerAsync()
         End If
     End Sub
 End Class

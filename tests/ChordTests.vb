@@ -40,6 +40,12 @@ Public Class ChordTests
         Assert.Equal(0, ArrayAreaChord(2, 0))
         Assert.Equal(5, ArrayAreaChord(2, 2))
         Assert.Equal(Color.Orange, CType(collblPos(2), Label).BackColor)
+        ' A check asked for while the worker is still busy runs after it; neither area is lost.
+        ArrayAreaChord(1, 2) = 0 : ArrayAreaChord(2, 2) = 0
+        fMain.Correct(VoiceNote(1, 1))
+        fMain.Correct(VoiceNote(2, 1))
+        Pump(100)
+        Assert.Equal({1, 5}, {ArrayAreaChord(1, 2), ArrayAreaChord(2, 2)})
     End Sub
 
     <Fact>
@@ -123,6 +129,9 @@ Public Class ChordTests
             Assert.Equal(Expected <> "Lock", fBase.Voice_Select(1, 1))
         Next
         PutChord(2, 11, 18, 38, 43)
+        RightClick(colChordLabel(3))
+        Assert.Equal("Set half cadence Lock", Texts(Menu.Items))
+        Menu.Close()
         Dim Label2 As ChordLabel = colChordLabel(2)
         RightClick(Label2)
         Assert.Equal("Set half cadence", Texts(Menu.Items))

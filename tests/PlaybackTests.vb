@@ -51,6 +51,7 @@ Public Class PlaybackTests
         fMain.lblPos_Leave(Marker, EventArgs.Empty)
         Assert.Equal(New Rectangle(ArrayLabelPos(2, 0), ArrayLabelPos(2, 1), 8, 8), Marker.Bounds)
         Assert.Null(Marker.Image)
+        Assert.Equal(Color.Ivory, Marker.BackColor)
         Pump(520)
         Assert.Equal("90 48 64,80 48 00", Played(Sub() fMain.lblPos_Click(Marker, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)), 650))
         Assert.Equal(2, StartPlayArea)
