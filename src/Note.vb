@@ -256,12 +256,11 @@ Public Module Note
         Dim X As Single = cNote.LocationX(i)
         Dim Y As Single = If(i = mClickIndex AndAlso DragY <> 0, DragY, cNote.LocationY(i))
         Dim Voice As Short = cNote.Voice(i)
-        Dim Pen As New Pen(CType(Brush, SolidBrush).Color, 2)
         If cNote.PitchNumber(i) = 0 Then
             flagGraphics.FillRectangle(Brush, X - 5, Y - 2, 10, 4)
-            Pen.Dispose()
             Exit Sub
         End If
+        Dim Pen As New Pen(CType(Brush, SolidBrush).Color, 2)
         Dim Position As Short = GetPosition(Y)
         Dim Steps As Integer = cNote.Steps(i)
         Dim Bottom As Short = If(Position < 32, 11, 41)
