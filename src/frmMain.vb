@@ -102,13 +102,13 @@ Public Class frmMain
 ''' </summary>
 Private Sub SelectChord(ByVal Area As Integer, ByVal BoxIndex As Integer)
     Dim BoxChordIndex As Integer
-    Dim NextChordIndex As Short
+    Dim NextChordSequence As Short
     Dim NextChordArea As Integer
     Dim NextChordBar As Integer
     Dim NextChordBeat As Integer
     Dim ChordBox As ChordBox = colChordBox.Item(BoxIndex)
     Dim cblChord As ChordLabel = colChordLabel.Item(BoxIndex)
-    Dim IsHalfCadence As Boolean = False
+    Dim IsChosenOffered As Boolean = False
     Dim GroupIndex As Short
 
     ' With IsBase true (-1) GroupIndex is 1, otherwise 4. The formula in HalfCadence yields the
@@ -127,14 +127,13 @@ Private Sub SelectChord(ByVal Area As Integer, ByVal BoxIndex As Integer)
                     Change_ChordBox(ChordBox, BoxChordIndex, i)
                 Next
                 If BoxChordIndex = cblChord.ChordIndex Then
-                    IsHalfCadence = True
+                    IsChosenOffered = True
                 End If
             Else
                 Dim cChordCollection As Collection = cCorrect.GetAreaChordCollection(Area, GroupIndex)
                 If cChordCollection.Count > 0 Then
                     Dim NextArea As Integer
-                    Dim prgBar As ToolStripProgressBar = frmBase.PrgBar
-                    With prgBar
+                    With frmBase.PrgBar
                         .Maximum = cChordCollection.Count
                         .Value = 0
                         .Visible = True
@@ -149,16 +148,16 @@ Private Sub SelectChord(ByVal Area As Integer, ByVal BoxIndex As Integer)
 
                             If fControl.nudChordAssistant.Value > 1 Then 'Assistant
                                 Dim PreChord2 As Integer = PreChord(Area, 0)
-                                Dim PreArea As Integer = PreChord(Area, 1)
+                                Dim PreBar As Integer = PreChord(Area, 1)
                                 Dim PreBeat As Integer = PreChord(Area, 3)
-                                Dim PreBar As Integer = PreChord(Area, 2)
+                                Dim PreArea As Integer = PreChord(Area, 2)
 
                                 If PreChord2 > 0 Then
-                                    ChordSequence = cCorrect.ChordSequence(PreChord2, BoxChordIndex, PreBar, Area, PreArea, cblChord.Bar, PreBeat, cblChord.Beat)
+                                    ChordSequence = cCorrect.ChordSequence(PreChord2, BoxChordIndex, PreArea, Area, PreBar, cblChord.Bar, PreBeat, cblChord.Beat)
                                 Else
                                     If Area > 1 Then 'Pickup bar
                                         Dim cChordCollection_PreHarmony As New Collection
-                                        cChordCollection_PreHarmony = cCorrect.GetAreaChordCollection(PreBar, GroupIndex)
+                                        cChordCollection_PreHarmony = cCorrect.GetAreaChordCollection(PreArea, GroupIndex)
                                         ' With no chord in the previous area, the candidate passes
                                         ' if any chord of that area's collection can precede it.
                                         ' The loop stops at the first sequence code of 0.
@@ -166,7 +165,7 @@ Private Sub SelectChord(ByVal Area As Integer, ByVal BoxIndex As Integer)
                                             For i2 As Integer = 1 To cChordCollection_PreHarmony.Count
                                                 Dim cChord2 As Chord = cChordCollection_PreHarmony(i2)
                                                 Dim BoxChordIndex2 As Integer = cChord2.Index
-                                                ChordSequence = cCorrect.ChordSequence(BoxChordIndex2, BoxChordIndex, PreBar, Area, PreArea, cblChord.Bar, PreBeat, cblChord.Beat)
+                                                ChordSequence = cCorrect.ChordSequence(BoxChordIndex2, BoxChordIndex, PreArea, Area, PreBar, cblChord.Bar, PreBeat, cblChord.Beat)
                                                 If ChordSequence = 0 Then Exit For
                                             Next
                                         End If
@@ -206,24 +205,24 @@ Private Sub SelectChord(ByVal Area As Integer, ByVal BoxIndex As Integer)
                                             Next
                                         End If
                                     End If
-                                    NextChordIndex = AreaChordSequence
+                                    NextChordSequence = AreaChordSequence
                                 Else
-                                    NextChordIndex = ChordSequence
+                                    NextChordSequence = ChordSequence
                                 End If
                             Else
-                                NextChordIndex = ChordSequence
+                                NextChordSequence = ChordSequence
                             End If
                         End If
-                        ' NextChordIndex holds a sequence code here, and 0 keeps the candidate.
+                        ' NextChordSequence holds a sequence code here, and 0 keeps the candidate.
                         ' The box item and the colBoxItem entry are added together, so skipped
                         ' candidates leave no gap in either.
-                        If NextChordIndex = 0 Then
+                        If NextChordSequence = 0 Then
                             Change_ChordBox(ChordBox, BoxChordIndex, i)
-                            ' IsHalfCadence is also set when the chord already chosen is still
+                            ' IsChosenOffered is also set when the chord already chosen is still
                             ' offered. The colour below is then 1, and 4 when a chosen chord was
                             ' filtered out.
                             If BoxChordIndex > 0 And BoxChordIndex = cblChord.ChordIndex Then
-                                IsHalfCadence = True
+                                IsChosenOffered = True
                             End If
                         End If
                         frmBase.PrgBar.Value = i
@@ -233,7 +232,7 @@ Private Sub SelectChord(ByVal Area As Integer, ByVal BoxIndex As Integer)
             End If
 
             'Color
-            If IsHalfCadence Then
+            If IsChosenOffered Then
                 AreaChordColor(Area, 1)
             Else
                 If .ChordIndex > 0 Then
@@ -332,37 +331,37 @@ Public Function GetAreaChord(ByVal Area As Integer, ByVal IsDisplay As Boolean) 
             While cblArea > 0
                 For i As Integer = 1 To colAreaNotesIndex(cblArea).Count
                     Dim cblArea_Note As Integer = colAreaNotesIndex(cblArea).Item(i)
-                    Dim cblJ As Short = cNote.Voice(cblArea_Note)
-                    If cblJ > 0 Then
-                        If NotesAreaChord(cblJ) = 0 Then
-                            NotesAreaChord(cblJ) = cNote.PitchNumber(cblArea_Note)
-                            Dim char1 As Short = (NotesAreaChord(cblJ) + 60 - ScoreTone) Mod 12
+                    Dim cblVoice As Short = cNote.Voice(cblArea_Note)
+                    If cblVoice > 0 Then
+                        If NotesAreaChord(cblVoice) = 0 Then
+                            NotesAreaChord(cblVoice) = cNote.PitchNumber(cblArea_Note)
+                            Dim PitchClass As Short = (NotesAreaChord(cblVoice) + 60 - ScoreTone) Mod 12
                             ' The note matching cc(0) takes the colour picked by the chord's
                             ' inversion through MusicInterval (Invert 1 gives colour 3). A match
-                            ' at k 1-8 takes colour k, and a note matching nothing keeps char1 >=
+                            ' at k 1-8 takes colour k, and a note matching nothing keeps PitchClass >=
                             ' 0 and is painted red below.
                             For k As Integer = 0 To 8
                                 If k = 0 Then
-                                    If cc(0) = char1 Then
+                                    If cc(0) = PitchClass Then
                                         Note.ChangeNotesColor(cblArea_Note, fChord.ChordColor((MusicInterval(cc.Invert))), cpb)
                                         ' Every recoloured note is recorded so
                                         ' ChordLabel_MouseLeave can paint it back black or in the
                                         ' current-note colour.
                                         colColorNotesIndex.Add(cblArea_Note)
-                                        char1 = -1
+                                        PitchClass = -1
                                         Exit For
                                     End If
                                 Else
-                                    If cc(k) = char1 Then
+                                    If cc(k) = PitchClass Then
                                         Note.ChangeNotesColor(cblArea_Note, fChord.ChordColor(k), cpb)
                                         colColorNotesIndex.Add(cblArea_Note)
-                                        char1 = -1
+                                        PitchClass = -1
                                         Exit For
                                     End If
                                 End If
                             Next
 
-                            If char1 >= 0 Then
+                            If PitchClass >= 0 Then
                                 Note.ChangeNotesColor(cblArea_Note, Brushes.Red, cpb)
                                 colColorNotesIndex.Add(cblArea_Note)
                             End If
@@ -621,14 +620,14 @@ End Sub
                             ' instead of the filtered candidates.
                             If ArrayAreaChord(cblArea, 1) = -1 Then
                                 Dim ArrayGroupNote As New Collection
-                                Dim ScoreTone() As Short
-                                Dim ScoreCloseTone As Short = Score.Tonality(cblArea) * 7 - (-Score.IsMinor(cblArea)) * 3
-                                ReDim ScoreTone(4)
+                                Dim VoiceTones() As Short
+                                Dim ScoreTone As Short = Score.Tonality(cblArea) * 7 - (-Score.IsMinor(cblArea)) * 3
+                                ReDim VoiceTones(4)
                                 For I As Integer = 1 To 4
-                                    ScoreTone(I) = cCorrect.GetNotePitch(cblArea, I, False)
-                                    ScoreTone(I) = (ScoreTone(I) + 60 - ScoreCloseTone) Mod 12
+                                    VoiceTones(I) = cCorrect.GetNotePitch(cblArea, I, False)
+                                    VoiceTones(I) = (VoiceTones(I) + 60 - ScoreTone) Mod 12
                                 Next
-                                ArrayGroupNote = cCorrect.GetAreaChordCollectionNH(cblArea, ScoreTone, 4, True)
+                                ArrayGroupNote = cCorrect.GetAreaChordCollectionNH(cblArea, VoiceTones, 4, True)
                                 .Items.Clear()
                                 Change_ChordBox(cpbBox, 0, 0)
                                 For I As Integer = 1 To ArrayGroupNote.Count
@@ -652,14 +651,14 @@ End Sub
                             cblChord.SendToBack()
                             cblChord.Visible = False
                             Dim cpbKey As ComboBox = colKeyBox.Item(cblChord.Index)
-                            ' With IsMinor True (-1) Loop2 is 8. In major it is 8, or 14 when
+                            ' With IsMinor True (-1) LastRow is 8. In major it is 8, or 14 when
                             ' MoreModulate is set. The loop is inclusive, so 9 or 15 keys follow
                             ' the blank first item.
-                            Dim Loop2 As Short = (8 + (Score.IsMinor(0) + 1) * 6 * Math.Abs(-ScorePlus.MoreModulate))
+                            Dim LastRow As Short = (8 + (Score.IsMinor(0) + 1) * 6 * Math.Abs(-ScorePlus.MoreModulate))
                             With cpbKey.Items
                                 .Clear()
                                 .Add("")
-                                For I As Integer = 0 To Loop2
+                                For I As Integer = 0 To LastRow
                                     ' KeyString holds one 5-character field per language. The
                                     ' field at LanguageMusical is cut out and its padding trimmed.
                                     .Add(fIndicator.KeyString(BoxTonality(I, 0), BoxTonality(I, 1)).Substring(User.LanguageMusical * 5, 5).TrimEnd)
@@ -743,12 +742,12 @@ End Sub
             Dim cpb As PictureBox = picScore
             ' colColorNotesIndex holds the note indices coloured by GetAreaChord. Disabled notes
             ' are skipped, and the list is emptied afterwards.
-            For Each Area As Integer In colColorNotesIndex
-                If cNote.Enabled(Area) Then
-                    If Area = CurNoteIndex Then
-                        Note.ChangeNotesColor(Area, nColorCurrent, cpb)
+            For Each NoteIndex As Integer In colColorNotesIndex
+                If cNote.Enabled(NoteIndex) Then
+                    If NoteIndex = CurNoteIndex Then
+                        Note.ChangeNotesColor(NoteIndex, nColorCurrent, cpb)
                     Else
-                        Note.ChangeNotesColor(Area, Brushes.Black, cpb)
+                        Note.ChangeNotesColor(NoteIndex, Brushes.Black, cpb)
                     End If
                 End If
             Next
@@ -834,8 +833,8 @@ End Sub
                 .Invalidate()
             End With
             Refresh()
-            Dim ScoreTone As Short = Score.Tonality(cpbKey.Tag)
-            Dim ScoreMinor As Boolean = Score.IsMinor(cpbKey.Tag)
+            Dim OldTonality As Short = Score.Tonality(cpbKey.Tag)
+            Dim OldMinor As Boolean = Score.IsMinor(cpbKey.Tag)
             frmBase.PrgBar.Maximum = Score.AreaCount
             ' Propagates the change forward. Areas still in the old key take the new one, stopping
             ' at the first area already in the new key or in a third key. Example: with areas 5-8
@@ -846,7 +845,7 @@ End Sub
                     clbChange.Visible = False
                     Exit For
                 Else
-                    If ScoreTone = Score.Tonality(Area) AndAlso ScoreMinor = Score.IsMinor(Area) Then
+                    If OldTonality = Score.Tonality(Area) AndAlso OldMinor = Score.IsMinor(Area) Then
                         Score.Tonality(Area) = cKey
                         Score.IsMinor(Area) = cMinor
                         CheckNotePitch(Area)
@@ -874,7 +873,7 @@ End Sub
     Private Sub MoveNotePosition(ByVal IsUp As Boolean)
         Dim cpb As PictureBox = picScore
 
-        Dim cniIndex As Short = cNote.Voice(CurNoteIndex)
+        Dim cniVoice As Short = cNote.Voice(CurNoteIndex)
         Dim cniLeft As Single
         Dim cniTop As Single
         If cNote.PitchNumber(CurNoteIndex) > 0 Then 'Note
@@ -885,7 +884,7 @@ End Sub
                         Beep()
                     Else
                         cniPosition += 1
-                        If BadPositionUD(cniPosition, cNote.Area(CurNoteIndex), cniIndex) Or BadPosition(cniPosition, cNote.Area(CurNoteIndex), cniIndex) > 0 Then
+                        If BadPositionUD(cniPosition, cNote.Area(CurNoteIndex), cniVoice) Or BadPosition(cniPosition, cNote.Area(CurNoteIndex), cniVoice) > 0 Then
                             Beep()
                             Exit Sub
                         End If
@@ -901,7 +900,7 @@ End Sub
                         Beep()
                     Else
                         cniPosition -= 1
-                        If BadPositionUD(cniPosition, cNote.Area(CurNoteIndex), cniIndex) Or BadPosition(cniPosition, cNote.Area(CurNoteIndex), cniIndex) > 0 Then
+                        If BadPositionUD(cniPosition, cNote.Area(CurNoteIndex), cniVoice) Or BadPosition(cniPosition, cNote.Area(CurNoteIndex), cniVoice) > 0 Then
                             Beep()
                             Exit Sub
                         End If
@@ -917,13 +916,13 @@ End Sub
                 If .LinkValue(CurNoteIndex) = 0 Then
                     Dim cniSteps As Integer = .Steps(CurNoteIndex)
                     Dim cniCenter As Single = .LocationY(CurNoteIndex)
-                    ' Math.Abs(cniIndex - 5) maps voice 1 to 4 and voice 4 to 1.
-                    Dim cniY As Single = GetScoreY(Math.Abs(cniIndex - 5), cniSteps)
+                    ' Math.Abs(cniVoice - 5) maps voice 1 to 4 and voice 4 to 1.
+                    Dim cniY As Single = GetScoreY(Math.Abs(cniVoice - 5), cniSteps)
                     ' The band limits are tested before each step. An odd voice may rise to 5 px
                     ' above cniY and sink to 20 px below it; an even voice may rise 20 px and sink
                     ' 5 px.
-                    Dim cniUp As Single = ((cniIndex Mod 2) * 15 + 5)
-                    Dim cniDown As Single = ((cniIndex Mod 2) - 1) * 15 - 5
+                    Dim cniUp As Single = ((cniVoice Mod 2) * 15 + 5)
+                    Dim cniDown As Single = ((cniVoice Mod 2) - 1) * 15 - 5
                     ' IsUp True (-1) gives MoveUD -4 and raises Position by 1. False gives +4 and
                     ' lowers it by 1.
                     Dim MoveUD As Single = (IsUp * 2 + 1) * 4
@@ -992,9 +991,9 @@ End Sub
                     ' it starts or stops playback.
                     If CurInsertArea > 0 Then
                         Dim cVoice As Short = fIndicator.lblVoice.Tag
-                        Dim cAB As Short = Score.IsBase(CurInsertArea)
+                        Dim cIsBase As Short = Score.IsBase(CurInsertArea)
                         Dim SelNext As Boolean = False
-                        Dim IsNext As Short = Math.Abs(cAB) + 1
+                        Dim IsNext As Short = Math.Abs(cIsBase) + 1
                         Dim I As Short = cVoice
                         If frmBase.FreezeToolStripBtn.Visible Then
                             For J As Integer = 1 To 4
@@ -1042,7 +1041,7 @@ End Sub
     Private Sub frmMain_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
 
         If Score.Bars > 0 Then
-            Dim NoteIndex As Integer
+            Dim NoteArea As Integer
             With e
                 fMessage.Clear_Correct(False)
                 Dim cvVoice As Short
@@ -1083,7 +1082,7 @@ End Sub
                         Exit Sub
                     Case Else
                         If CurNoteIndex > 0 Then
-                            NoteIndex = cNote.Area(CurNoteIndex)
+                            NoteArea = cNote.Area(CurNoteIndex)
                             Select Case .KeyCode
                                 ' Keys.Back And .Shift is Keys.Back only while Shift is held.
                                 ' Without Shift it evaluates to 0, which never matches here
@@ -1108,16 +1107,16 @@ End Sub
                                 Case Keys.OemMinus, Keys.B, Keys.Subtract
                                     ' An empty string from HalfNote means the note cannot be
                                     ' lowered. Notes whose voice is 0 are never changed.
-                                    If cSharpFlat.HalfNote(CurNoteIndex, -1, NoteIndex) <> "" And cNote.Voice(CurNoteIndex) > 0 Then
-                                        cSharpFlat.HalfInterval(cSharpFlat.HalfNote(CurNoteIndex, -1, NoteIndex), CurNoteIndex, -1)
+                                    If cSharpFlat.HalfNote(CurNoteIndex, -1, NoteArea) <> "" And cNote.Voice(CurNoteIndex) > 0 Then
+                                        cSharpFlat.HalfInterval(cSharpFlat.HalfNote(CurNoteIndex, -1, NoteArea), CurNoteIndex, -1)
                                     End If
                                     Exit Sub
                                 ' As with Back above, Keys.D3 And .Shift is Keys.D3 only with
                                 ' Shift held. Shift+3 therefore raises the current note, while a
                                 ' plain 3 falls through to note entry below.
                                 Case Keys.D3 And .Shift, Keys.V, Keys.Oemplus, Keys.Add
-                                    If cSharpFlat.HalfNote(CurNoteIndex, 1, NoteIndex) <> "" And cNote.Voice(CurNoteIndex) > 0 Then
-                                        cSharpFlat.HalfInterval(cSharpFlat.HalfNote(CurNoteIndex, 1, NoteIndex), CurNoteIndex, 1)
+                                    If cSharpFlat.HalfNote(CurNoteIndex, 1, NoteArea) <> "" And cNote.Voice(CurNoteIndex) > 0 Then
+                                        cSharpFlat.HalfInterval(cSharpFlat.HalfNote(CurNoteIndex, 1, NoteArea), CurNoteIndex, 1)
                                     End If
                                     Exit Sub
                                 Case Keys.N, Keys.Multiply
@@ -1151,7 +1150,7 @@ End Sub
                             End Select
                         End If
                         If CurInsertArea > 0 And CurInsertArea <= Score.AreaCount Then
-                            Dim cuVoice As Integer = CurInsertArea
+                            Dim cuArea As Integer = CurInsertArea
                             Dim cvPitchNumber As String = ""
                             If fIndicator.lblVoice.Tag > 0 Then
                                 cvVoice = fIndicator.lblVoice.Tag
@@ -1159,16 +1158,16 @@ End Sub
                                 ' With no voice fixed, exercises with IsBase true fill the area
                                 ' from voice 4 downward and other exercises from voice 1 upward.
                                 ' Free scores fill from voice 4 downward.
-                                If Score.IsBase(cuVoice) Then
+                                If Score.IsBase(cuArea) Then
                                     For Vi2 As Integer = 4 To 1 Step -1
-                                        If Not CurrentArea(cuVoice, Vi2) Then
+                                        If Not CurrentArea(cuArea, Vi2) Then
                                             cvVoice = Vi2
                                             Exit For
                                         End If
                                     Next
                                 Else
                                     For Vi2 As Integer = 1 To 4
-                                        If Not CurrentArea(cuVoice, Vi2) Then
+                                        If Not CurrentArea(cuArea, Vi2) Then
                                             cvVoice = Vi2
                                             Exit For
                                         End If
@@ -1176,7 +1175,7 @@ End Sub
                                 End If
                             Else
                                 For Vi2 As Integer = 4 To 1 Step -1
-                                    If Not CurrentArea(cuVoice, Vi2) Then
+                                    If Not CurrentArea(cuArea, Vi2) Then
                                         cvVoice = Vi2
                                         Exit For
                                     End If
@@ -1186,12 +1185,12 @@ End Sub
                             If cvVoice > 0 Then
                                 ' A key for a voice that already holds a note in this area is
                                 ' ignored.
-                                If CurrentArea(cuVoice, cvVoice) Then Exit Sub
+                                If CurrentArea(cuArea, cvVoice) Then Exit Sub
                                 ' Voices 1-2 give 0 and voices 3-4 give 1, so keys for the upper
                                 ' staff land 25 positions higher. Example: key 1 is position 14
                                 ' for voice 2 and 39 for voice 3.
                                 Dim cvXY As Short = (cvVoice + 1) \ 2 - 1
-                                Dim cuX As Single = NotesAreaX(cuVoice)
+                                Dim cuX As Single = NotesAreaX(cuArea)
                                 Dim cuNoteIndex As Integer = CurNoteIndex
                                 Dim cvY As Single
                                 Dim IsRest As Boolean = False
@@ -1253,7 +1252,7 @@ End Sub
                                     Case Else
                                         Exit Sub
                                 End Select
-                                cvY = NotesAreaY(cuVoice, cvPosition)
+                                cvY = NotesAreaY(cuArea, cvPosition)
                                 ' CurNoteIndex is zeroed while the new note is built. It is put
                                 ' back before Load, or when the position is refused, so a rejected
                                 ' key leaves the selection as it was.
@@ -1263,7 +1262,7 @@ End Sub
                                     Note.SetCurrentNote(cuNoteIndex)
                                     Note.PreNotesChange(cuNoteIndex, cvVoice)
                                 Else
-                                    If Not BadPositionUD(cvPosition, cuVoice, cvVoice) And BadPosition(cvPosition, cuVoice, cvVoice) = 0 Then
+                                    If Not BadPositionUD(cvPosition, cuArea, cvVoice) And BadPosition(cvPosition, cuArea, cvVoice) = 0 Then
                                         CurNoteIndex = cuNoteIndex
                                         mClickIndex = Note.Load("W", cuX, cvY, picScore, nColorCurrent)
                                         Note.SetCurrentNote(mClickIndex)
@@ -1285,14 +1284,14 @@ End Sub
                                         KeyMove = UserPlus.KeyMoveV
                                     End If
                                     If KeyMove Then
-                                        Dim cpAB As Short = Score.IsBase(cuVoice)
-                                        Dim NVoice As Short = Math.Abs(cpAB) + 1
+                                        Dim cpIsBase As Short = Score.IsBase(cuArea)
+                                        Dim NVoice As Short = Math.Abs(cpIsBase) + 1
                                         Dim SelNext As Boolean = False
-                                        Dim cIndex As Short = cvVoice
+                                        Dim cNextVoice As Short = cvVoice
                                         For J As Integer = 1 To 3
-                                            cIndex = cIndex Mod 3 + NVoice
-                                            If Not CurrentArea(cuVoice, cIndex) Then
-                                                If frmBase.Voice_Select(cIndex, cuVoice) Then
+                                            cNextVoice = cNextVoice Mod 3 + NVoice
+                                            If Not CurrentArea(cuArea, cNextVoice) Then
+                                                If frmBase.Voice_Select(cNextVoice, cuArea) Then
                                                     SelNext = True
                                                     Exit For
                                                 End If
@@ -1302,9 +1301,9 @@ End Sub
                                             If Not UserPlus.KeyKeepVoice Then
                                                 ' IsBase true (-1) resets the voice to 4, otherwise
                                                 ' to 1.
-                                                Dim cvInt As Short = -cpAB * 3 + 1
-                                                fIndicator.lblVoice.Tag = cvInt
-                                                fIndicator.lblVoice.Text = fMessage.StringWord(cvInt + 103)
+                                                Dim cvFirstVoice As Short = -cpIsBase * 3 + 1
+                                                fIndicator.lblVoice.Tag = cvFirstVoice
+                                                fIndicator.lblVoice.Text = fMessage.StringWord(cvFirstVoice + 103)
                                             End If
                                             If Not NextArea() Then frmBase.FinishKeyPress(True)
                                         End If
@@ -1314,7 +1313,7 @@ End Sub
                                 Else
                                     ' With no fixed voice, the area is left only once all four
                                     ' voices hold a note.
-                                    If CurrentArea(cuVoice, "NoteCount") = 4 Then
+                                    If CurrentArea(cuArea, "NoteCount") = 4 Then
                                         If Not NextArea() Then frmBase.FinishKeyPress(True)
                                     End If
                                 End If
@@ -1359,14 +1358,14 @@ End Sub
     ''' are skipped. Returns 0 and repaints nothing when no area qualifies.
     ''' </summary>
     Public Function NextArea(ByVal Preview As Boolean) As Integer
-        Dim Loop2 As Integer
+        Dim EndArea As Integer
         Dim PV As Short = Preview * 2 + 1
         If Preview Then
-            Loop2 = 1
+            EndArea = 1
         Else
-            Loop2 = Score.AreaCount
+            EndArea = Score.AreaCount
         End If
-        For cblArea As Integer = CurInsertArea + PV To Loop2 Step PV
+        For cblArea As Integer = CurInsertArea + PV To EndArea Step PV
             Dim cblChord As ChordLabel = colChordLabel.Item(cblArea)
             If cblChord.EnabledChordBox Then
                 If fIndicator.lblVoice.Tag > 0 Then
@@ -1707,7 +1706,7 @@ Private Sub VoiceAreaPaint(ByVal Voice As Short, ByVal Area As Integer)
     ''' <summary>
     ''' Last snapped Y of a note drag, or 0 when no drag is in progress.
     ''' </summary>
-    Dim j As Single
+    Dim LastDragY As Single
 
     Private Sub picScore_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picScore.MouseMove
         fIndicator.LFPath.Text = e.X & "," & e.Y
@@ -1724,15 +1723,15 @@ Private Sub VoiceAreaPaint(ByVal Voice As Short, ByVal Area As Integer)
                         Dim ScoreY As Single = NotesAreaY(e.Y)
                         ' The drag and the pitch label are updated only when the pointer crosses
                         ' to a new snapped staff position.
-                        If ScoreY <> j Then
-                            j = ScoreY
-                            Note.MouseMove(DownX, j, picScore)
-                            CurPosLabel.Text = GetNoteString(GetPitchNumber(GetPosition(j), False, cScoreArea), cScoreArea).Substring(User.LanguageMusical * 5, 5).TrimEnd()
+                        If ScoreY <> LastDragY Then
+                            LastDragY = ScoreY
+                            Note.MouseMove(DownX, LastDragY, picScore)
+                            CurPosLabel.Text = GetNoteString(GetPitchNumber(GetPosition(LastDragY), False, cScoreArea), cScoreArea).Substring(User.LanguageMusical * 5, 5).TrimEnd()
                         End If
                     End If
                 Else
                     ' Reset so the first move of the next drag always redraws.
-                    j = 0
+                    LastDragY = 0
                     Dim cniNoteIndex As Integer = Note.GetIndex(e.X, e.Y)
                     If cniNoteIndex > 0 Then
                         If cNote.Visible(cniNoteIndex) Then
@@ -1752,19 +1751,19 @@ Private Sub VoiceAreaPaint(ByVal Voice As Short, ByVal Area As Integer)
                             Dim cblLabelText As String
                             If cblPosition = cblNotePosition Then
                                 If cNote.LinkItem(cniNoteIndex) > 0 Or cNote.LinkOther(cniNoteIndex) > 0 Then
-                                    Dim cpz As SharpFlat
-                                    Dim cblScale As Short
+                                    Dim cblSign As SharpFlat
+                                    Dim cblUpDown As Short
                                     If cNote.LinkItem(cniNoteIndex) > 0 Then
-                                        cpz = colSharpFlat.Item(cNote.LinkItem(cniNoteIndex))
-                                        cblScale = cpz.UpDown
+                                        cblSign = colSharpFlat.Item(cNote.LinkItem(cniNoteIndex))
+                                        cblUpDown = cblSign.UpDown
                                     Else
-                                        cpz = colSharpFlat.Item(cNote.LinkOther(cniNoteIndex))
-                                        cblScale = cpz.UpDown
+                                        cblSign = colSharpFlat.Item(cNote.LinkOther(cniNoteIndex))
+                                        cblUpDown = cblSign.UpDown
                                     End If
                                     ' Any non-zero UpDown on the linked accidental makes the label
                                     ' use that accidental's spelling.
-                                    If cblScale Then
-                                        cblLabelText = GetNoteString(cblPitchNumber, cScoreArea, cblScale, cpz.Name).Substring(User.LanguageMusical * 5, 5).TrimEnd()
+                                    If cblUpDown Then
+                                        cblLabelText = GetNoteString(cblPitchNumber, cScoreArea, cblUpDown, cblSign.Name).Substring(User.LanguageMusical * 5, 5).TrimEnd()
                                     Else
                                         cblLabelText = GetNoteString(cblNotePitch, 0).Substring(User.LanguageMusical * 5, 5).TrimEnd()
                                     End If
@@ -1797,23 +1796,23 @@ Private Sub VoiceAreaPaint(ByVal Voice As Short, ByVal Area As Integer)
                                         .Width += 30
                                         .Height = 12
                                         If CurPosIndex > 0 Then
-                                            Dim cbl2 As Object = collblPos.Item(CurPosIndex)
+                                            Dim cblPrevPicture As Object = collblPos.Item(CurPosIndex)
                                             ' Only a marker still wider than its 8 px resting size
                                             ' is narrowed, so no marker is shrunk twice.
-                                            If cbl2.Width > 8 Then
-                                                cbl2.Visible = False
+                                            If cblPrevPicture.Width > 8 Then
+                                                cblPrevPicture.Visible = False
                                                 ' Markers on the first slot of a beat get height 8
                                                 ' and the rest get 6. Example with Resolution 4: Tag
                                                 ' 1 gives 4 Mod 4 = 0, height 8; Tag 2 gives 5 Mod 4
                                                 ' = 1, height 6.
-                                                If (CInt(cbl2.Tag) + Score.Resolution - 1) Mod Score.Resolution > 0 Then
-                                                    cbl2.Height = 6
+                                                If (CInt(cblPrevPicture.Tag) + Score.Resolution - 1) Mod Score.Resolution > 0 Then
+                                                    cblPrevPicture.Height = 6
                                                 Else
-                                                    cbl2.Height = 8
+                                                    cblPrevPicture.Height = 8
                                                 End If
-                                                cbl2.Width -= 30
-                                                cbl2.Left += 15
-                                                cbl2.Visible = True
+                                                cblPrevPicture.Width -= 30
+                                                cblPrevPicture.Left += 15
+                                                cblPrevPicture.Visible = True
                                             End If
                                         End If
                                         .Visible = True
@@ -1899,15 +1898,15 @@ Private Sub VoiceAreaPaint(ByVal Voice As Short, ByVal Area As Integer)
         If Not fIndicator.lblPlay.Visible Then
 
             Dim cblLabel As Label = CType(sender, Label)
-            Dim ChordHeight As Integer = 20
-            Dim ChordUD As Integer = ChordHeight - 8
+            Dim MarkerSize As Integer = 20
+            Dim MarkerGrowth As Integer = MarkerSize - 8
             With cblLabel
                 Dim cblArea As Integer = .Tag
                 If CurrentArea(cblArea, "PitchNoteCount") > 0 Then
                     ' Grows the 8 px marker to 20 px around its centre, moving it (20 - 8) \ 2 = 6
                     ' px up and left.
-                    .Location = New Point(.Left - ChordUD \ 2, .Top - ChordUD \ 2)
-                    .Size = New Size(ChordHeight, ChordHeight)
+                    .Location = New Point(.Left - MarkerGrowth \ 2, .Top - MarkerGrowth \ 2)
+                    .Size = New Size(MarkerSize, MarkerSize)
                     .BackColor = Color.Azure
                     .Image = My.Resources.PlayHS
                 End If
@@ -1971,7 +1970,7 @@ Private Sub VoiceAreaPaint(ByVal Voice As Short, ByVal Area As Integer)
  ''' empty area borrows the notes of earlier areas in the same bar, and an empty area 1 gives False.
  ''' </summary>
  Private Function HalfCadence(ByVal Area As Integer) As Boolean
-    Dim Tonality As Short = Score.Tonality(Area) * 7 - (-Score.IsMinor(Area)) * 3
+    Dim ScoreTone As Short = Score.Tonality(Area) * 7 - (-Score.IsMinor(Area)) * 3
     Dim cc As Chord
     Dim GroupIndex As Short
     Dim cniNotes As Integer
@@ -2022,10 +2021,10 @@ Private Sub VoiceAreaPaint(ByVal Voice As Short, ByVal Area As Integer)
     For Z As Integer = 1 To ArrayNotes.Count
         With CType(ArrayNotes(Z), clsNotes)
             If Score.IsBase(Area) Then
-                If ((.Voice(ArrayNotesIndex.Item(Z)) = 1) And ((.PitchNumber(ArrayNotesIndex.Item(Z)) + 60 - Tonality) Mod 12 = cc0(0))) Then CheckNum = 1
+                If ((.Voice(ArrayNotesIndex.Item(Z)) = 1) And ((.PitchNumber(ArrayNotesIndex.Item(Z)) + 60 - ScoreTone) Mod 12 = cc0(0))) Then CheckNum = 1
             Else
                 For Z1 As Integer = 1 To 5
-                    If ((.Voice(ArrayNotesIndex.Item(Z)) = 4) And ((.PitchNumber(ArrayNotesIndex.Item(Z)) + 60 - Tonality) Mod 12 = cc0(Z1))) Then CheckNum = 1
+                    If ((.Voice(ArrayNotesIndex.Item(Z)) = 4) And ((.PitchNumber(ArrayNotesIndex.Item(Z)) + 60 - ScoreTone) Mod 12 = cc0(Z1))) Then CheckNum = 1
                 Next
             End If
         End With
@@ -2042,14 +2041,14 @@ End Function
         Dim cblChord As ChordLabel = CType(BreakContextMenuStrip.SourceControl, ChordLabel)
         With fMessage
             If cblChord.Locked Then
-                Dim tsHalfCadence As New ToolStripMenuItem
-                tsHalfCadence.Text = .StringDisplay(71)
-                tsHalfCadence.Tag = "UnLock"
+                Dim ItmUnlock As New ToolStripMenuItem
+                ItmUnlock.Text = .StringDisplay(71)
+                ItmUnlock.Tag = "UnLock"
                 With BreakContextMenuStrip
                     .Items.Clear()
-                    .Items.Add(tsHalfCadence)
+                    .Items.Add(ItmUnlock)
                 End With
-                AddHandler tsHalfCadence.Click, AddressOf BreakToolStripMenuItem_Click
+                AddHandler ItmUnlock.Click, AddressOf BreakToolStripMenuItem_Click
                 cblOpening += 1
             Else
                 If HalfCadence(cblChord.Area) Then
@@ -2069,14 +2068,14 @@ End Function
                     cblOpening += 1
                 End If
                 If CurrentArea(cblChord.Area, "NoteCount") = 0 Then
-                    Dim ItmHalfCadence2 As New ToolStripMenuItem
-                    ItmHalfCadence2.Text = .StringDisplay(70)
-                    ItmHalfCadence2.Tag = "Lock"
+                    Dim ItmLock As New ToolStripMenuItem
+                    ItmLock.Text = .StringDisplay(70)
+                    ItmLock.Tag = "Lock"
                     With BreakContextMenuStrip
                         If cblOpening = 0 Then .Items.Clear()
-                        .Items.Add(ItmHalfCadence2)
+                        .Items.Add(ItmLock)
                     End With
-                    AddHandler ItmHalfCadence2.Click, AddressOf BreakToolStripMenuItem_Click
+                    AddHandler ItmLock.Click, AddressOf BreakToolStripMenuItem_Click
                     cblOpening += 1
                 End If
             End If
