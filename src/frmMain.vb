@@ -946,10 +946,10 @@ End Sub
         Dim cpb As PictureBox = picScore
         If Score.Bars > 0 Then
             If CurNoteIndex > 0 Then
-                ' Keys.Left is &H25, so the offsets 0-3 are Left, Up, Right and Down. keyData
+                ' The offsets 0-3 from Keys.Left are Left, Up, Right and Down. keyData
                 ' includes the modifiers, so an arrow pressed with Shift or Ctrl matches none of
                 ' them.
-                Select Case keyData - &H25
+                Select Case keyData - Keys.Left
                     Case 0
                         MoveCurrent(2)
                         Return True
@@ -978,7 +978,7 @@ End Sub
                     NextArea()
                     fMain.Select()
                     Return True
-                Case Keys.Back Or Keys.Shift Or Keys.LButton
+                Case Keys.Shift Or Keys.Tab
                     NextArea(True)
                     fMain.Select()
                     Return True
