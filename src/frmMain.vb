@@ -156,8 +156,7 @@ Private Sub SelectChord(ByVal Area As Integer, ByVal BoxIndex As Integer)
                                     ChordSequence = cCorrect.ChordSequence(PreChord2, BoxChordIndex, PreArea, Area, PreBar, cblChord.Bar, PreBeat, cblChord.Beat)
                                 Else
                                     If Area > 1 Then 'Pickup bar
-                                        Dim cChordCollection_PreHarmony As New Collection
-                                        cChordCollection_PreHarmony = cCorrect.GetAreaChordCollection(PreArea, GroupIndex)
+                                        Dim cChordCollection_PreHarmony As Collection = cCorrect.GetAreaChordCollection(PreArea, GroupIndex)
                                         ' With no chord in the previous area, the candidate passes
                                         ' if any chord of that area's collection can precede it.
                                         ' The loop stops at the first sequence code of 0.
@@ -194,8 +193,7 @@ Private Sub SelectChord(ByVal Area As Integer, ByVal BoxIndex As Integer)
                                     If ChordIndex2 > 0 Then
                                         AreaChordSequence = cCorrect.ChordSequence(BoxChordIndex, ChordIndex2, Area, NextChordArea, cblChord.Bar, NextChordBar, cblChord.Beat, NextChordBeat)
                                     Else
-                                        Dim cChordCollection_Next As New Collection
-                                        cChordCollection_Next = cCorrect.GetAreaChordCollection(NextChordArea, GroupIndex)
+                                        Dim cChordCollection_Next As Collection = cCorrect.GetAreaChordCollection(NextChordArea, GroupIndex)
                                         If cChordCollection_Next.Count > 0 Then
                                             For i3 As Integer = 1 To cChordCollection_Next.Count
                                                 Dim cChord3 As Chord = cChordCollection_Next(i3)
@@ -393,7 +391,6 @@ End Function
 Public Function CheckNotePitch(ByVal Area As Integer) As Boolean
     Dim NChordCheck As Short
     
-    Dim cblPicture As Label
     Dim CurrentPitchCount As Short = CurrentArea(Area, "PitchNoteCount")
     Dim CurrentRestCount As Short = CurrentArea(Area, "RestCount")
     Dim HalfArea As Integer = 0
@@ -403,7 +400,6 @@ Public Function CheckNotePitch(ByVal Area As Integer) As Boolean
     ' An area holding only rests counts as complete, so four rests go through the chord check.
     If CurrentPitchCount = 0 Then CurrentPitchCount = CurrentRestCount
 
-    cblPicture = collblPos.Item(Area)
     cblChord = colChordLabel.Item(Area)
 
     With cblChord
@@ -412,7 +408,6 @@ Public Function CheckNotePitch(ByVal Area As Integer) As Boolean
                 ' When SameNext(Area, -1) holds, the previous area's three columns are copied and
                 ' no check runs.
                 If SameNext(Area, -1) Then
-                    Dim Next_cblChord As ChordLabel = colChordLabel.Item(Area - 1)
                     ArrayAreaChord(Area, 1) = ArrayAreaChord(Area - 1, 1)
                     ArrayAreaChord(Area, 0) = ArrayAreaChord(Area - 1, 0)
                     ArrayAreaChord(Area, 2) = ArrayAreaChord(Area - 1, 2)
@@ -534,8 +529,6 @@ Public Sub AreaChordColor(ByVal Area As Integer, ByVal CheckNum As Short)
     Dim clrIndexNChord As Color = Color.Magenta
     Dim clrIndexChord As Color = Color.Green
     Dim clrAdd As Color = Color.BlueViolet
-    Dim clrIChange2 As Color = clrIChange
-    Dim clrUnHarmony2 As Color = clrUnHarmony
     Dim cblChord As ChordLabel = colChordLabel.Item(Area)
     Dim cblPicture As Label = collblPos.Item(Area)
     With cblChord
@@ -571,15 +564,15 @@ Public Sub AreaChordColor(ByVal Area As Integer, ByVal CheckNum As Short)
                 ToolTip1.SetToolTip(cblChord, fMessage.StringWord(350))
                 cblPicture.BackColor = Color.Orange
             Case 6
-                .ForeColor = clrIChange2
-                .CheckForeColor = clrIChange2
+                .ForeColor = clrIChange
+                .CheckForeColor = clrIChange
                 ToolTip1.SetToolTip(cblChord, fMessage.StringWord(601))
-                cblPicture.BackColor = clrIChange2
+                cblPicture.BackColor = clrIChange
             Case 7
-                .ForeColor = clrUnHarmony2
-                .CheckForeColor = clrUnHarmony2
+                .ForeColor = clrUnHarmony
+                .CheckForeColor = clrUnHarmony
                 ToolTip1.SetToolTip(cblChord, fMessage.StringWord(602))
-                cblPicture.BackColor = clrUnHarmony2
+                cblPicture.BackColor = clrUnHarmony
         End Select
         If .ChordIndex > 0 Then .Text = fMessage.ChordName(.ChordIndex)
         ' The detected chord's name replaces the chosen one when DisplayChord is on or the current
@@ -619,7 +612,7 @@ End Sub
                             ' box then lists chords built from the pitch classes of voices 1-4
                             ' instead of the filtered candidates.
                             If ArrayAreaChord(cblArea, 1) = -1 Then
-                                Dim ArrayGroupNote As New Collection
+                                Dim ArrayGroupNote As Collection
                                 Dim VoiceTones() As Short
                                 Dim ScoreTone As Short = Score.Tonality(cblArea) * 7 - (-Score.IsMinor(cblArea)) * 3
                                 ReDim VoiceTones(4)
@@ -694,7 +687,7 @@ End Sub
                         ' label centred. Example: DefaultWidth 40 at DefaultLeft 100 becomes 80
                         ' wide at 80.
                         .Left = (.DefaultLeft - (.DefaultWidth / 2))
-                        .Font = New Font(Me.Font.Name, CSng(9.0))
+                        .Font = New Font(Me.Font.Name, 9)
                         If CurrentArea(.Area, "PitchNoteCount") = 4 Then
                             If GetAreaChord(.Area, True) > 0 Then .ForeColor = .CheckForeColor
                         Else
@@ -722,7 +715,7 @@ End Sub
                 .Visible = False
                 .Left = .DefaultLeft
                 .Width = .DefaultWidth
-                .Font = New Font(Me.Font.Name, CSng(8.0))
+                .Font = New Font(Me.Font.Name, 8)
                 If .ChordIndex = 0 Then
                     If Not UserPlus.DisplayChord Then
                         If CurNoteIndex > 0 Then
@@ -871,11 +864,7 @@ End Sub
     ''' unchanged. An accepted move plays the note, marks the score edited and queues a check.
     ''' </summary>
     Private Sub MoveNotePosition(ByVal IsUp As Boolean)
-        Dim cpb As PictureBox = picScore
-
         Dim cniVoice As Short = cNote.Voice(CurNoteIndex)
-        Dim cniLeft As Single
-        Dim cniTop As Single
         If cNote.PitchNumber(CurNoteIndex) > 0 Then 'Note
             Dim cniPosition As Short = cNote.Position(CurNoteIndex)
             If IsUp Then
@@ -943,7 +932,6 @@ End Sub
     ''' handled while the score has no bars.
     ''' </summary>
     Protected Overrides Function IsInputKey(ByVal keyData As System.Windows.Forms.Keys) As Boolean
-        Dim cpb As PictureBox = picScore
         If Score.Bars > 0 Then
             If CurNoteIndex > 0 Then
                 ' The offsets 0-3 from Keys.Left are Left, Up, Right and Down. keyData
@@ -992,7 +980,6 @@ End Sub
                     If CurInsertArea > 0 Then
                         Dim cVoice As Short = fIndicator.lblVoice.Tag
                         Dim cIsBase As Short = Score.IsBase(CurInsertArea)
-                        Dim SelNext As Boolean = False
                         Dim IsNext As Short = Math.Abs(cIsBase) + 1
                         Dim I As Short = cVoice
                         If frmBase.FreezeToolStripBtn.Visible Then
@@ -1002,7 +989,6 @@ End Sub
                                 I = (I Mod 4) + 1
                                 If Not CurrentArea(CurInsertArea, I) Then
                                     If frmBase.Voice_Select(I, CurInsertArea) Then
-                                        SelNext = True
                                         Exit For
                                     End If
                                 End If
@@ -1014,7 +1000,6 @@ End Sub
                                 I = (I Mod 3) + IsNext
                                 If Not CurrentArea(CurInsertArea, I) Then
                                     If frmBase.Voice_Select(I, CurInsertArea) Then
-                                        SelNext = True
                                         Exit For
                                     End If
                                 End If
@@ -1438,7 +1423,7 @@ Private Sub VoiceAreaPaint(ByVal Voice As Short, ByVal Area As Integer)
             Dim Y1 As Single = .Y
             Dim Y2 As Single
 
-            Y2 = Y1 + CSng((.Height))
+            Y2 = Y1 + .Height
             Note.Score_Paint(X1, Y1, X2, Y2, clrScore, picScore)
         End With
 
@@ -1487,20 +1472,20 @@ Private Sub VoiceAreaPaint(ByVal Voice As Short, ByVal Area As Integer)
                     Case 1 'Bass
                         cNotePosition = GetPosition(Score.RangeBasH, Voice, Area)
                         Y2 = PositionY(cNotePosition, Posy)
-                        Score_Paint(X1, Y2, X2, Y1 + CSng((.Height)), IvoryBrush, picScore, cr, 1)
+                        Score_Paint(X1, Y2, X2, Y1 + .Height, IvoryBrush, picScore, cr, 1)
                         flagGraphics.DrawString("Bss.", Font2, Brushes.Black, X1, Y1 + CSng((.Height - Height / 2) - 3))
                     Case 2 'Tenor
                         cNotePosition = GetPosition(Score.RangeTnrH, Voice, Area)
-                        Y1 = PositionY(cNotePosition, Posy) - CSng(Height)
+                        Y1 = PositionY(cNotePosition, Posy) - Height
                         cNotePosition = GetPosition(Score.RangeTnrL, Voice, Area)
-                        Y2 = PositionY(cNotePosition, Posy) + CSng(Height)
+                        Y2 = PositionY(cNotePosition, Posy) + Height
                         Score_Paint(X1, Y1, X2, Y2, IvoryBrush, picScore, cr, 1)
                         flagGraphics.DrawString("Tnr.", Font2, Brushes.Black, X1, Y1)
                     Case 3 'Alto
                         cNotePosition = GetPosition(Score.RangeAltH, Voice, Area)
-                        Y1 = PositionY(cNotePosition, Posy) - CSng(Height)
+                        Y1 = PositionY(cNotePosition, Posy) - Height
                         cNotePosition = GetPosition(Score.RangeAltL, Voice, Area)
-                        Y2 = PositionY(cNotePosition, Posy) + CSng(Height)
+                        Y2 = PositionY(cNotePosition, Posy) + Height
                         Score_Paint(X1, Y1, X2, Y2, IvoryBrush, picScore, cr, 1)
                         flagGraphics.DrawString("Alt.", Font2, Brushes.Black, X1, CSng((Y2 - Height / 2) - 3))
                     Case 4 'Sopr. 
@@ -1897,10 +1882,9 @@ Private Sub VoiceAreaPaint(ByVal Voice As Short, ByVal Area As Integer)
     Public Sub lblPos_Enter(ByVal sender As Label, ByVal e As System.EventArgs)
         If Not fIndicator.lblPlay.Visible Then
 
-            Dim cblLabel As Label = CType(sender, Label)
             Dim MarkerSize As Integer = 20
             Dim MarkerGrowth As Integer = MarkerSize - 8
-            With cblLabel
+            With sender
                 Dim cblArea As Integer = .Tag
                 If CurrentArea(cblArea, "PitchNoteCount") > 0 Then
                     ' Grows the 8 px marker to 20 px around its centre, moving it (20 - 8) \ 2 = 6
@@ -1922,8 +1906,7 @@ Private Sub VoiceAreaPaint(ByVal Voice As Short, ByVal Area As Integer)
     ''' </summary>
     Public Sub lblPos_Click(ByVal sender As Label, ByVal e As System.Windows.Forms.MouseEventArgs)
         If Not fIndicator.lblPlay.Visible Then
-            Dim cblLabel As Label = CType(sender, Label)
-            Dim cblArea As Integer = cblLabel.Tag
+            Dim cblArea As Integer = sender.Tag
             If IsLicense Then
                 With e
                     If .Button = Windows.Forms.MouseButtons.Left Then
@@ -1943,11 +1926,7 @@ Private Sub VoiceAreaPaint(ByVal Voice As Short, ByVal Area As Integer)
     ''' colour, and other areas have their status recomputed and shown.
     ''' </summary>
     Public Sub LeavelblPos(ByVal PosLabel As Label)
-        Dim Height As Integer = 20
-
-        Dim ChordUD As Integer = Height - 8
-        Dim Name1 As Label = PosLabel
-        With Name1
+        With PosLabel
             Dim cblArea As Integer = .Tag
             If CurrentArea(cblArea, "PitchNoteCount") > 0 Then
                 .Location = New Point(ArrayLabelPos(cblArea, 0), ArrayLabelPos(cblArea, 1))
@@ -1971,39 +1950,30 @@ Private Sub VoiceAreaPaint(ByVal Voice As Short, ByVal Area As Integer)
  ''' </summary>
  Private Function HalfCadence(ByVal Area As Integer) As Boolean
     Dim ScoreTone As Short = Score.Tonality(Area) * 7 - (-Score.IsMinor(Area)) * 3
-    Dim cc As Chord
-    Dim GroupIndex As Short
     Dim cniNotes As Integer
     Dim ArrayNotes As Collection
     Dim ArrayNotesIndex As Collection
     Dim NoteStudy As clsNotes
-    Dim NoteIndex As Integer
-    Dim cb As Boolean
     Dim CheckNum As Short
     Dim cc0 As Chord = cChord.GetChord(4 - 1000 * Score.IsMinor(Area))
     ArrayNotes = New Collection
     ArrayNotesIndex = New Collection
-    GroupIndex = (Score.IsBase(Area) + 1) * 3 + 1
-    cb = False
     For cblIndex As Integer = 1 To colAreaNotesIndex(Area).Count
         cniNotes = colAreaNotesIndex(Area).Item(cblIndex)
-        With cNote
-            NoteStudy = colNotes.Item(cniNotes)
-            ' The note index is also the Collection key, so each note can be added only once.
-            ArrayNotes.Add(NoteStudy, cniNotes)
-            ArrayNotesIndex.Add(cniNotes)
-        End With
+        NoteStudy = colNotes.Item(cniNotes)
+        ' The note index is also the Collection key, so each note can be added only once.
+        ArrayNotes.Add(NoteStudy, cniNotes)
+        ArrayNotesIndex.Add(cniNotes)
     Next
     If ArrayNotes.Count = 0 Then
         If Area = 1 Then
-            cb = False
             Exit Function
         End If
         Dim cblPreArea As Integer = Area - 1
-        Dim cblArea As Integer = Note.GetBar(Area)
+        Dim cblBar As Integer = Note.GetBar(Area)
         Dim cblPreBar As Integer = Note.GetBar(cblPreArea)
         While True
-            If cblArea = cblPreBar Then
+            If cblBar = cblPreBar Then
                 For cblIndex As Integer = 1 To colAreaNotesIndex(cblPreArea).Count
                     cniNotes = colAreaNotesIndex(cblPreArea).Item(cblIndex)
                     NoteStudy = colNotes.Item(cniNotes)
