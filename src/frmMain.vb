@@ -2110,8 +2110,8 @@ End Function
         If ArrayAreaChord(CorrectArea, 0) > 0 Then
             TimerCorrect.Enabled = True
         Else
-            For cmdIndex As Integer = 1 To colCorrect.Count
-                Dim cCorrect As Correct = colCorrect.Item(cmdIndex)
+            For CorrectIndex As Integer = 1 To colCorrect.Count
+                Dim cCorrect As Correct = colCorrect.Item(CorrectIndex)
                 If cCorrect.Area1 <= CorrectArea And cCorrect.Area2 >= CorrectArea Then
                     cCorrect.Enabled = False
                 End If
@@ -2128,11 +2128,11 @@ End Function
                 Dim CorrectBar As Integer
                 Dim cblChord As ChordLabel = colChordLabel.Item(CorrectArea)
                 CorrectBar = cblChord.Bar
-                For cblCorrect2 As Integer = CorrectArea2 To Score.AreaCount
-                    cblChord = colChordLabel.Item(cblCorrect2)
+                For cblArea As Integer = CorrectArea2 To Score.AreaCount
+                    cblChord = colChordLabel.Item(cblArea)
                     If Not cblChord.Bar > CorrectBar Then
-                        CheckNotePitch(cblCorrect2)
-                        AreaChordColor(cblCorrect2, ArrayAreaChord(cblCorrect2, 2))
+                        CheckNotePitch(cblArea)
+                        AreaChordColor(cblArea, ArrayAreaChord(cblArea, 2))
                     Else
                         Exit For
                     End If
