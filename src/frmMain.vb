@@ -980,7 +980,7 @@ End Sub
                     If CurInsertArea > 0 Then
                         Dim cVoice As Short = fIndicator.lblVoice.Tag
                         Dim cIsBase As Short = Score.IsBase(CurInsertArea)
-                        Dim IsNext As Short = Math.Abs(cIsBase) + 1
+                        Dim NVoice As Short = Math.Abs(cIsBase) + 1
                         Dim I As Short = cVoice
                         If frmBase.FreezeToolStripBtn.Visible Then
                             For J As Integer = 1 To 4
@@ -995,9 +995,9 @@ End Sub
                             Next
                         Else
                             For J As Integer = 1 To 3
-                                ' With IsBase true IsNext is 2, and voices cycle through 2-4 (from
+                                ' With IsBase true NVoice is 2, and voices cycle through 2-4 (from
                                 ' 4: 3, 2, 4). Otherwise they cycle through 1-3 (from 1: 2, 3, 1).
-                                I = (I Mod 3) + IsNext
+                                I = (I Mod 3) + NVoice
                                 If Not CurrentArea(CurInsertArea, I) Then
                                     If frmBase.Voice_Select(I, CurInsertArea) Then
                                         Exit For
