@@ -211,7 +211,7 @@ Private Sub SelectChord(ByVal Area As Integer, ByVal BoxIndex As Integer)
                                 NextChordSequence = ChordSequence
                             End If
                         End If
-                        ' NextChordSequence holds a sequence code here, and 0 keeps the candidate.
+                        ' A sequence code of 0 keeps the candidate.
                         ' The box item and the colBoxItem entry are added together, so skipped
                         ' candidates leave no gap in either.
                         If NextChordSequence = 0 Then
